@@ -5,6 +5,58 @@ Module App
         Failed
     End Enum
 
+    Public Sub Main(args As String())
+        Dim cfg As Config = JsonConvert.DeserializeObject(Of Config)(File.ReadAllText("config.json"))
+        If args.Length = 3 AndAlso args(0) = "credentials" Then
+            Dim credentials As New WapiCredentials With {.Login = args(1), .Password = args(2)}
+            SecretProtection.EncryptDataToFile(JsonConvert.SerializeObject(credentials), DataProtectionScope.CurrentUser, cfg.CredentialsFile)
+            Console.WriteLine(RecordRow($"Credentials saved to {cfg.CredentialsFile}", Result.Ok))
+        ElseIf args.Length = 4 AndAlso args(0) = "add" Then
+            If Not Check.IsValidDomain(args(1)) Then Close($"Invalid domain: {args(1)}")
+            If Not Check.IsValidRecordName(args(2)) Then Close($"Invalid record name: {args(2)}")
+            If Not Check.IsValidTxtValue(args(3)) Then Close($"Invalid TXT value: ""{args(3)}""")
+            Dim credentials As WapiCredentials = JsonConvert.DeserializeObject(Of WapiCredentials)(
+                SecretProtection.DecryptDataFromFile(DataProtectionScope.CurrentUser, cfg.CredentialsFile))
+            SendWapi(cfg, credentials, "dns-row-add", New With {.domain = args(1), .name = args(2), .ttl = 300, .type = "TXT", .rdata = args(3)})
+            SendWapi(cfg, credentials, "dns-domain-commit", New With {.name = args(1)})
+            WriteToLog($"TXT record {args(2)} added to {args(1)}", EventLogEntryType.Information)
+        Else
+            Close("Usage: wapitxt credentials <login> <password> | wapitxt add <domain> <record name> <TXT value>")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Posts one WAPI command and prints its row. Any answer but 1000 ends the program.
+    ''' </summary>
+    Private Sub SendWapi(cfg As Config, credentials As WapiCredentials, command As String, data As Object)
+        ' auth = SHA-1 of login, SHA-1 of password and the current hour in Prague.
+        Dim hour As String = TimeZoneInfo.ConvertTime(DateTime.Now, TimeZoneInfo.FindSystemTimeZoneById("Europe/Prague")).ToString("HH")
+        Dim auth As String = Sha1Hex(credentials.Login & Sha1Hex(credentials.Password) & hour)
+        Dim request As String = JsonConvert.SerializeObject(New With {
+            .request = New With {.user = credentials.Login, .auth = auth, .command = command, .data = data}})
+        Dim answer As String = Nothing
+        Try
+            Using client As New WebClient()
+                answer = Encoding.UTF8.GetString(client.UploadValues(cfg.WapiUrl, New NameValueCollection From {{"request", request}}))
+            End Using
+        Catch e As Exception
+            Close($"WAPI request failed: {e.Message}")
+        End Try
+        Dim response As WapiResponse = JObject.Parse(answer)("response").ToObject(Of WapiResponse)()
+        If response.Code = "1000" Then
+            Console.WriteLine(RecordRow(command, Result.Ok))
+        Else
+            Console.WriteLine(RecordRow(command, Result.Failed))
+            Close($"{command} refused: {response.Code} {response.Result}")
+        End If
+    End Sub
+
+    Private Function Sha1Hex(text As String) As String
+        Using sha As SHA1 = SHA1.Create()
+            Return String.Concat(sha.ComputeHash(Encoding.UTF8.GetBytes(text)).Select(Function(b) b.ToString("x2")))
+        End Using
+    End Function
+
     ''' <summary>
     ''' Every Result member needs an entry here, or ResultText throws KeyNotFoundException.
     ''' </summary>

@@ -10,6 +10,7 @@ End Class
 
 Public Class Config
     Public CredentialsFile As String
+    Public WapiUrl As String
 End Class
 
 Public Class DomainLevel
