@@ -91,10 +91,11 @@ Module App
         ' Any failure to open or write the event log is caught here and reported on standard
         ' error.
         Try
-            Dim ev As New EventLog("Application") With {
+            Using ev As New EventLog("Application") With {
             .Source = "Application"
         }
-            ev.WriteEntry($"WAPI-TXT: {eventMessage}", eventType)
+                ev.WriteEntry($"WAPI-TXT: {eventMessage}", eventType)
+            End Using
         Catch ex As Exception
             Console.Error.WriteLine($"[Logging]: {ex.Message}")
             [Exit](1)

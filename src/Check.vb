@@ -139,10 +139,11 @@ Public Class Check
             IdnaCharsList.Add("005F")
         End If
 
-        For Each C In inputString
-            ' Each UTF-16 unit is converted on its own, so a surrogate half makes
-            ' ConvertToUtf32 throw instead of returning False.
-            Dim u As Integer = Char.ConvertToUtf32(CType(C, String), 0)
+        For i = 0 To inputString.Length - 1
+            ' A surrogate pair is converted once, at its high half; a lone half is not valid.
+            If i > 0 AndAlso Char.IsSurrogatePair(inputString(i - 1), inputString(i)) Then Continue For
+            If Char.IsSurrogate(inputString(i)) AndAlso Not Char.IsSurrogatePair(inputString, i) Then Return False
+            Dim u As Integer = Char.ConvertToUtf32(inputString, i)
             Dim HexStr As String = u.ToString("X4")
             ' The match is exact and case-sensitive, for example "a" becomes "0061", so
             ' resource entries must use the same form.

@@ -17,9 +17,8 @@ Module SecretProtection
             Throw New ArgumentNullException("fileName")
         End If
 
-        ' ASCII turns each non-ASCII character into '?', and DecryptDataFromFile decodes with
-        ' ASCII as well.
-        Dim data As Byte() = Encoding.ASCII.GetBytes(stringToProtect)
+        ' UTF-8 keeps every character, and DecryptDataFromFile decodes with UTF-8 as well.
+        Dim data As Byte() = Encoding.UTF8.GetBytes(stringToProtect)
         Dim entropy As Byte() = Encoding.ASCII.GetBytes("ENTROPY_PLACEHOLDER")
         ' Encrypt the data.
         Dim encrypted As Byte() = ProtectedData.Protect(data, entropy, scope)
@@ -49,6 +48,6 @@ Module SecretProtection
             App.Close("No data.", vbNullChar)
         End If
 
-        Return Encoding.ASCII.GetString(data)
+        Return Encoding.UTF8.GetString(data)
     End Function
 End Module

@@ -42,6 +42,8 @@ Public Class JobTests
         Assert.EndsWith("OK", result.Out.TrimEnd())
         Dim saved As String = Text.Encoding.ASCII.GetString(File.ReadAllBytes(Path.Combine(_folder, "credentials.dat")))
         Assert.DoesNotContain("secret", saved)
+        Run("credentials", "login", "sécret")
+        Assert.Contains("""sécret""", SecretProtection.DecryptDataFromFile(Security.Cryptography.DataProtectionScope.CurrentUser, Path.Combine(_folder, "credentials.dat")))
     End Sub
 
     <Fact>
