@@ -98,7 +98,7 @@ Module App
             End Using
         Catch ex As Exception
             Console.Error.WriteLine($"[Logging]: {ex.Message}")
-            [Exit](1)
+            [Exit](Result.Failed)
         End Try
     End Sub
 

@@ -122,9 +122,7 @@ Public Class Check
     ''' digits. It is read again on every call.
     ''' </summary>
     Public Shared Function ContainOnlyValidCharacters(contentKind As ContentType, inputString As String) As Boolean
-        Dim IdnaChars As String = My.Resources.idna_chars_txt
-        Dim IdnaCharsArr() As String = IdnaChars.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
-        Dim IdnaCharsList As New ArrayList(CType(IdnaCharsArr, ICollection))
+        Dim IdnaCharsList As New ArrayList(My.Resources.idna_chars_txt.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries))
 
         If contentKind = ContentType.TxtValue Then
             Return True

@@ -40,7 +40,7 @@ Public Class Domain
         Get
             ' Levels outside 1 to MaxLevel return Nothing instead of throwing.
             If (_levelDict.ContainsKey(lvl)) Then
-                Return CType(_levelDict.Item(lvl), DomainLevel)
+                Return _levelDict(lvl)
             End If
             Return Nothing
         End Get

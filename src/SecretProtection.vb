@@ -26,7 +26,7 @@ Module SecretProtection
             ' Write the encrypted data to a file.
             File.WriteAllBytes(fileName, encrypted)
         Catch e As Exception
-            App.Close(String.Format("Save data to file failed: {0}", e.Message), vbNullChar)
+            App.Close(String.Format("Save data to file failed: {0}", e.Message))
         End Try
     End Sub
 
@@ -41,11 +41,11 @@ Module SecretProtection
             ' Decrypt the data previously protected using ProtectData.
             data = ProtectedData.Unprotect(encrypted, entropy, scope)
         Catch e As Exception
-            App.Close(String.Format("Load data from file failed: {0}", e.Message), vbNullChar)
+            App.Close(String.Format("Load data from file failed: {0}", e.Message))
         End Try
 
         If data Is Nothing OrElse data.Length = 0 Then
-            App.Close("No data.", vbNullChar)
+            App.Close("No data.")
         End If
 
         Return Encoding.UTF8.GetString(data)
