@@ -1,4 +1,4 @@
-' The rules that job J2 rests on. A name is part repeated times, then tail.
+' The rules that adding a record rests on. A name is part repeated times, then tail.
 Public Class CheckTests
     <Theory>
     <InlineData(True, "example.", 1, "com")>

@@ -1,6 +1,6 @@
-' The jobs, each run as the program itself: the built wapitxt.exe under mono, in a fresh folder
+' The commands, each run as the program itself: the built wapitxt.exe under mono, in a fresh folder
 ' with a config.json that points at a WapiStub on a free loopback port.
-Public Class JobTests
+Public Class ProgramTests
     Implements IDisposable
 
     Private ReadOnly _folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
@@ -36,7 +36,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub J1_CredentialsAreSavedEncrypted()
+    Public Sub CredentialsAreSavedEncrypted()
         Dim result = Run("credentials", "login", "secret")
         Assert.Equal(0, result.Code)
         Assert.EndsWith("OK", result.Out.TrimEnd())
@@ -47,7 +47,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_TxtRecordsAreAdded()
+    Public Sub TxtRecordsAreAdded()
         Run("credentials", "login", "secret")
         For Each record In {"_acme-challenge", "www"}
             Dim result = Run("add", "example.com", record, $"value of {record}")
@@ -63,7 +63,7 @@ Public Class JobTests
     <InlineData("example", "www", "v", "Invalid domain")>
     <InlineData("example.com", "w w", "v", "Invalid record name")>
     <InlineData("example.com", "www", "", "Invalid TXT value")>
-    Public Sub J3_InvalidInputIsRefused(domain As String, record As String, value As String, reason As String)
+    Public Sub InvalidInputIsRefused(domain As String, record As String, value As String, reason As String)
         Run("credentials", "login", "secret")
         Dim result = Run("add", domain, record, value)
         Assert.Equal(1, result.Code)
@@ -73,7 +73,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_FailuresEndTheProgram()
+    Public Sub FailuresEndTheProgram()
         Dim missingFile = Run("add", "example.com", "www", "v")
         Assert.Equal(1, missingFile.Code)
         Assert.Contains("credentials.dat", missingFile.Err)
